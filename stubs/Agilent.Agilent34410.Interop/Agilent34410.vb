@@ -121,8 +121,8 @@ Public Class DCVoltage
     Public Property MaxPeak As Double
     Public Property MinPeak As Double
 
-    ' Selects DC volts, which takes a single reading a trigger; range and resolution only matter to a
-    ' real instrument.
+    ' Selects DC volts with one trigger of one reading; range and resolution only matter to a real
+    ' instrument.
     Public Sub Configure(Range As Double, Resolution As Agilent34410ResolutionEnum)
         trigger.TriggerCount = 1
         trigger.SampleCount = 1
