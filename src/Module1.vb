@@ -34,11 +34,11 @@ Module Module1
             ' The aperture equals the 0.0001 s sample interval.
             driver.Voltage.DCVoltage.Aperture = 0.0001
             'Third configure the trigger system
-            driver.Trigger.TriggerSource = Agilent34410TriggerSourceEnum.Agilent34410TriggerSourceEnumBus
+            driver.Trigger.TriggerSource = Agilent34410TriggerSourceEnum.Agilent34410TriggerSourceEnumImmediate
             driver.Trigger.TriggerCount = 1 'A single trigger starts the sampling
             driver.Trigger.TriggerDelay = 0.0 'Select the timer event to have 0 delay between samples
             driver.Trigger.SampleCount = 1000 'This property sets the total number of measurements that can be stored in memory (1000 samples)
-            ' At 0.0001 s per sample, all 1000 samples take about 0.1 s after the single bus
+            ' At 0.0001 s per sample, all 1000 samples take about 0.1 s after the single immediate
             ' trigger.
             driver.Trigger.SampleInterval = 0.0001 '1/10000 sec corresponds to sampling at 10000 samples per second
             driver.Trigger.SampleSource = Agilent34410SampleSourceEnum.Agilent34410SampleSourceEnumTimer 'The meter will sample readings on a constant timer

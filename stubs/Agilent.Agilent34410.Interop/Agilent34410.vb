@@ -11,7 +11,7 @@ Public Enum Agilent34410AutoZeroEnum
 End Enum
 
 Public Enum Agilent34410TriggerSourceEnum
-    Agilent34410TriggerSourceEnumBus
+    Agilent34410TriggerSourceEnumImmediate
 End Enum
 
 Public Enum Agilent34410SampleSourceEnum
